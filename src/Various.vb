@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Threading
 
-Module Various
+Public Module Various
 
     Public Function LSTR(ByVal str As String, ByVal length As Integer) As String
         ' liefert die dargestellte Anzahl von Zeichen des Argumentes von links
