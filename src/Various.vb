@@ -75,8 +75,8 @@ Public Module Various
         Try
             path = System.IO.Path.GetDirectoryName(pathfile) & System.IO.Path.DirectorySeparatorChar
             ' For a root like "C:\" or a bare file name the directory part is Nothing or empty,
-            ' which concatenates to "\"; both give an empty path.
-            If path = "\" Then
+            ' which concatenates to the bare separator; both give an empty path.
+            If path = System.IO.Path.DirectorySeparatorChar Then
                 path = ""
             End If
         Catch ex As Exception
@@ -213,8 +213,8 @@ Public Module Various
 
         path = path.Trim
         Try
-            If path.Substring(path.Length - 1, 1) <> "\" Then
-                path = path & "\"
+            If path.Substring(path.Length - 1, 1) <> System.IO.Path.DirectorySeparatorChar Then
+                path = path & System.IO.Path.DirectorySeparatorChar
             End If
             appname = path & appname & "."
             lang = lang.ToLower
@@ -405,9 +405,9 @@ Public Module Various
         MsgBox(msg)
         If dlg.ShowDialog() = DialogResult.OK Then
             start = dlg.SelectedPath
-            ' The chosen folder must exist and contain "\" plus the product name, or the process
+            ' The chosen folder must exist and contain the separator plus the product name, or the process
             ' is ended at once. On Cancel, start keeps its old value and is still written.
-            If Not IsPath(start) OrElse Not start.ToLower.Contains("\" & dlg.Description.ToLower) Then
+            If Not IsPath(start) OrElse Not start.ToLower.Contains(System.IO.Path.DirectorySeparatorChar & dlg.Description.ToLower) Then
                 Process.GetCurrentProcess.Kill()
             End If
         End If
