@@ -1,9 +1,13 @@
 ' One test for each job of module Various, called through Tools.dll as a program calls it.
 Public Class VariousTests
 
-    Private Shared Function NewFolder() As String
+    ' A new temporary folder holding the named files.
+    Private Shared Function NewFolder(ByVal ParamArray files As String()) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
+        For Each name As String In files
+            System.IO.File.WriteAllText(Path.Combine(folder, name), name)
+        Next
         Return folder
     End Function
 
@@ -52,9 +56,8 @@ Public Class VariousTests
 
     <Fact>
     Public Sub IsPathAndIsFileTellWhatExists()
-        Dim folder As String = NewFolder()
+        Dim folder As String = NewFolder("a.txt")
         Dim file As String = Path.Combine(folder, "a.txt")
-        System.IO.File.WriteAllText(file, "a")
         Assert.True(IsPath(folder))
         Assert.True(IsFile(file))
         Assert.False(IsPath(Path.Combine(folder, "missing")))
@@ -92,9 +95,7 @@ Public Class VariousTests
 
     <Fact>
     Public Sub GetUserFileFindsALanguageVariant()
-        Dim folder As String = NewFolder()
-        System.IO.File.WriteAllText(Path.Combine(folder, "help.f.pdf"), "f")
-        System.IO.File.WriteAllText(Path.Combine(folder, "help.i.pdf"), "i")
+        Dim folder As String = NewFolder("help.f.pdf", "help.i.pdf")
         Assert.Equal(Path.Combine(folder, "help.i.pdf"), GetUserFile(Path.Combine(folder, "help.i.pdf")))
         Assert.Equal(Path.Combine(folder, "help.f.pdf"), GetUserFile(Path.Combine(folder, "help.g.pdf")))
         Assert.Equal(Path.Combine(folder, "none.g.pdf"), GetUserFile(Path.Combine(folder, "none.g.pdf")))
@@ -103,9 +104,7 @@ Public Class VariousTests
 
     <Fact>
     Public Sub Pdf4ProgramFindsTheHelpFile()
-        Dim folder As String = NewFolder()
-        System.IO.File.WriteAllText(Path.Combine(folder, "App.f.pdf"), "f")
-        System.IO.File.WriteAllText(Path.Combine(folder, "App.g.pdf"), "g")
+        Dim folder As String = NewFolder("App.f.pdf", "App.g.pdf")
         SetCulture("de-CH")
         Assert.Equal(Path.Combine(folder, "App.g.pdf"), PDF4Program(folder, "App"))
         SetCulture("it-CH")
