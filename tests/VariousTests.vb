@@ -170,7 +170,7 @@ Public Class VariousTests
 
     <Fact>
     Public Sub GetStartFolderReturnsTheStoredFolder()
-        ' Needs a display (xvfb-run): the function creates its folder dialog before it reads the file.
+        ' Needs a display (xvfb-run -s -noreset): the function creates its folder dialog before it reads the file.
         Dim product As String = "ToolsTestProduct"
         Dim folder As String = Path.Combine(Path.GetTempPath(), product)
         Dim fn As String = CutPath(2, System.Windows.Forms.Application.LocalUserAppDataPath) & product & ".txt"
