@@ -354,6 +354,7 @@ Public Module Various
         ' Ressourcen freigeben
         g.Dispose()
         bmp.Dispose()
+        font.Dispose()
 
         Return strsize
     End Function
