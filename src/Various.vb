@@ -52,7 +52,7 @@ Public Module Various
         ' nor colon only gets a trailing separator.
         For i = cut To 1 Step -1
             For k = Len(newpath) To 1 Step -1
-                c = CStr(Mid(newpath, k, 1))
+                c = Mid(newpath, k, 1)
                 If c = ":" Then
                     newpath = LSTR(newpath, k) & System.IO.Path.DirectorySeparatorChar
                     Return newpath
@@ -163,7 +163,7 @@ Public Module Various
         ' The policy is set before CurrentPrincipal is read so the cast to WindowsPrincipal can
         ' succeed.
         System.AppDomain.CurrentDomain.SetPrincipalPolicy(System.Security.Principal.PrincipalPolicy.WindowsPrincipal)
-        Dim u As String = UCase(CType(CType(System.Threading.Thread.CurrentPrincipal, System.Security.Principal.WindowsPrincipal).Identity, System.Security.Principal.WindowsIdentity).Name)
+        Dim u As String = UCase(CType(System.Threading.Thread.CurrentPrincipal, System.Security.Principal.WindowsPrincipal).Identity.Name)
         Dim v As String
 
         Dim s As String() = u.Split(Chr(92))
@@ -339,17 +339,17 @@ Public Module Various
         t1 = t1 & t2
     End Sub
 
-    Public Function MeasureString([t] As String, ByRef f As System.Drawing.Font) As System.Drawing.SizeF
+    Public Function MeasureString(ByVal t As String, ByRef f As System.Drawing.Font) As System.Drawing.SizeF
         ' Die Größe einer Textfläche
         ' Schriftart und Größe für den Text
         Dim font As New System.Drawing.Font(f.Name, f.Size)
 
         ' Erstellen eines temporären Bildes
         Dim bmp As New System.Drawing.Bitmap(1, 1)
-        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(DirectCast(bmp, System.Drawing.Image))
+        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
 
         ' Größe für den übergebenen Text ermitteln
-        Dim strsize As System.Drawing.SizeF = g.MeasureString([t], font)
+        Dim strsize As System.Drawing.SizeF = g.MeasureString(t, font)
 
         ' Ressourcen freigeben
         g.Dispose()
@@ -368,7 +368,7 @@ Public Module Various
         Else
             Quote39 = ""
             For i As Integer = 1 To Len(sql)
-                Dim c As Object = Mid(sql, i, 1)
+                Dim c As String = Mid(sql, i, 1)
                 Quote39 = Quote39 & c
                 If c = "'"c Then Quote39 = Quote39 & c
             Next i
