@@ -166,7 +166,7 @@ Public Module Various
         Dim u As String = UCase(CType(System.Threading.Thread.CurrentPrincipal, System.Security.Principal.WindowsPrincipal).Identity.Name)
         Dim v As String
 
-        Dim s As String() = u.Split(Chr(92))
+        Dim s As String() = u.Split("\"c)
         For Each v In s
             u = v
         Next
@@ -184,7 +184,7 @@ Public Module Various
             ' The second-to-last dot part is the language tag, replaced by e, f, g, i in that
             ' order; the first existing file wins, else the given name returns. A missing
             ' "help.g.pdf" tries "help.e.pdf" first.
-            Dim t As String() = file.Split(Chr(46))
+            Dim t As String() = file.Split("."c)
             Try
                 Dim ext As String = "." & t(t.Length - 1)
                 Dim lang As String = t(t.Length - 2).ToLower
@@ -487,7 +487,7 @@ Public Module Various
         ' yyyy-mm-dd as dd.mm.yyyy
         Dim s As String
         ' Needs at least three dash parts: "2019-01-02" gives "02.01.2019".
-        Dim t As String() = cd.Split(Chr(45))
+        Dim t As String() = cd.Split("-"c)
 
         s = t(2) & "." & t(1) & "." & t(0)
 
@@ -521,7 +521,7 @@ Public Module Various
     Public Function Validate4SSN(ByVal ssn As String) As Boolean
         ' Only the dotted form 756.xxxx.xxxx.xx passes. An undotted 13-digit number is one part
         ' and is rejected, so format it with Form4SSN first.
-        Dim teile() As String = ssn.Split(CHR(46))
+        Dim teile() As String = ssn.Split("."c)
         If teile.Length <> 4 Then
             Return False
         End If
