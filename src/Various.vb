@@ -415,8 +415,6 @@ Public Module Various
 
         ' Create or overwrite the file. 
         Using fs As FileStream = File.Create(fn)
-            Dim info As Byte() = New UTF8Encoding(True).GetBytes(dlg.Description)
-
             fs.Close()
         End Using
 
