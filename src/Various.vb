@@ -435,30 +435,30 @@ Public Module Various
 
         ' FileMode.Create overwrites an existing link file; the init string is written without a
         ' trailing line break.
-        Dim writer As FileStream = New FileStream(udl, FileMode.Create, FileAccess.Write)
+        Dim stream As FileStream = New FileStream(udl, FileMode.Create, FileAccess.Write)
 
-        Dim sr As BinaryWriter
-        sr = New BinaryWriter(writer)
+        Dim writer As BinaryWriter
+        writer = New BinaryWriter(stream)
         ' FF FE is the UTF-16 little-endian byte order mark, matching Encoding.Unicode used for
         ' every line below; changing one without the other leaves mark and text in different
         ' encodings.
-        sr.Write(CByte(255))
-        sr.Write(CByte(254))
+        writer.Write(CByte(255))
+        writer.Write(CByte(254))
 
         s = "[oledb]" & vbCrLf
         w = Encoding.Unicode.GetBytes(s)
-        sr.Write(w)
+        writer.Write(w)
 
         s = "; Everything after this line is an OLE DB initstring" & vbCrLf
         w = Encoding.Unicode.GetBytes(s)
-        sr.Write(w)
+        writer.Write(w)
 
         s = param
         w = Encoding.Unicode.GetBytes(s)
-        sr.Write(w)
+        writer.Write(w)
 
-        sr.Close()
         writer.Close()
+        stream.Close()
     End Sub
 
     Public Function CD10(ByVal dt As Date) As String
