@@ -313,7 +313,7 @@ Public Module Various
             d = CDec(size / (1024.0 * 1024 * 1024 * 1024 * 1024 * 1024 * 1024))
             e = " ZiB"
         Else
-            d = CDec(size / 1.0E+80)
+            d = CDec(size / (1024.0 * 1024 * 1024 * 1024 * 1024 * 1024 * 1024 * 1024))
             e = " YiB"
         End If
         e = Math.Round(d, 1) & e
