@@ -4,11 +4,13 @@ Module Program
         For Each arg As String In args
             Dim folder As String = "", file As String = ""
             SplitPath(arg, folder, file)
-            Console.WriteLine(arg & ": folder """ & folder & """, file """ & file & """, is a file: " & IsFile(arg))
-            If IsFile(arg) Then
+            Dim exists As Boolean = IsFile(arg)
+            Console.WriteLine(arg & ": folder """ & folder & """, file """ & file & """, is a file: " & exists)
+            If exists Then
                 Console.WriteLine("  size " & DecimalBytes2String(FileLen(arg)))
             Else
-                Console.WriteLine("  as AHV number " & Form4SSN(arg) & ", valid: " & Validate4SSN(Form4SSN(arg)))
+                Dim ahv As String = Form4SSN(arg)
+                Console.WriteLine("  as AHV number " & ahv & ", valid: " & Validate4SSN(ahv))
             End If
         Next
     End Sub
